@@ -61,7 +61,7 @@ Public Class IndexUpdater
   ''' </summary>
   Private Sub ThrottlePause()
     If ThrottleDelay > 0 Then
-      Threading.Thread.Sleep(ThrottleDelay)
+      System.Threading.Thread.Sleep(ThrottleDelay)
     End If
   End Sub
 
@@ -243,10 +243,10 @@ Public Class IndexUpdater
       ' The full scan below supersedes any queued change records, so the updates file is removed
       ' before the scan. Records appended after this point are kept for the next run. If the
       ' lock is not taken, the file stays and is processed again later.
-      Dim LockFile As IO.FileInfo = MailboxSearch.GetLockFile(PostofficeName, MailboxName)
+      Dim LockFile As System.IO.FileInfo = MailboxSearch.GetLockFile(PostofficeName, MailboxName)
       Using oFileLockAcquirerPrimitive As New Threading.FileLockAcquirerPrimitive(LockFile, MailboxSearch.LockTimeout)
         If oFileLockAcquirerPrimitive.IsLocked Then
-          Dim UpdatesFile As IO.FileInfo = MailboxSearch.GetUpdatesFile(PostofficeName, MailboxName)
+          Dim UpdatesFile As System.IO.FileInfo = MailboxSearch.GetUpdatesFile(PostofficeName, MailboxName)
           If UpdatesFile.Exists Then
             Log.InfoFormat("Deleting updates file for {0} before scheduling all mailbox items for indexing.", MailboxId)
             UpdatesFile.Delete()
@@ -278,7 +278,7 @@ Public Class IndexUpdater
   ''' the count is used.
   ''' </summary>
   Private Class DocumentIndexCollector
-    Inherits Collector
+    Implements ICollector
 
     Private _DocumentIndexes As List(Of Integer) = New List(Of Integer)
     Public ReadOnly Property Documentindexes() As List(Of Integer)
@@ -289,18 +289,18 @@ Public Class IndexUpdater
 
     Private docBase As Integer
 
-    Public Overrides Sub Collect(ByVal doc As Integer)
+    Public Sub Collect(ByVal doc As Integer) Implements ICollector.Collect
       _DocumentIndexes.Add(docBase + doc)
     End Sub
 
-    Public Overrides Sub SetNextReader(ByVal reader As IndexReader, ByVal docBase As Integer)
-      Me.docBase = docBase
+    Public Sub SetNextReader(ByVal context As AtomicReaderContext) Implements ICollector.SetNextReader
+      Me.docBase = context.DocBase
     End Sub
 
-    Public Overrides Sub SetScorer(ByVal scorer As Scorer)
+    Public Sub SetScorer(ByVal scorer As Scorer) Implements ICollector.SetScorer
     End Sub
 
-    Public Overrides ReadOnly Property AcceptsDocsOutOfOrder() As Boolean
+    Public ReadOnly Property AcceptsDocsOutOfOrder() As Boolean Implements ICollector.AcceptsDocsOutOfOrder
       Get
         Return True
       End Get
@@ -331,7 +331,8 @@ Public Class IndexUpdater
           Dim DocumentIndexCount = 0
           ' A reader from the writer also sees its uncommitted changes, such as deletions made
           ' for earlier folders.
-          Using searcher As New IndexSearcher(Indexer.GetReader)
+          Using reader As DirectoryReader = DirectoryReader.Open(Indexer, True)
+            Dim searcher As New IndexSearcher(reader)
             Dim oCollector As New DocumentIndexCollector
             searcher.Search(query, oCollector)
             DocumentIndexCount = oCollector.Documentindexes.Count
@@ -405,8 +406,8 @@ Public Class IndexUpdater
   ''' </summary>
   Private Sub GetItemsForIndexing(PostofficeName As String, MailboxName As String, Indexer As IndexWriter, ByRef ItemsForIndexing As Dictionary(Of MailboxItemId, IndexUpdateOperation))
     Try
-      Dim LockFile As IO.FileInfo = MailboxSearch.GetLockFile(PostofficeName, MailboxName)
-      Dim UpdatesFile As IO.FileInfo = MailboxSearch.GetUpdatesFile(PostofficeName, MailboxName)
+      Dim LockFile As System.IO.FileInfo = MailboxSearch.GetLockFile(PostofficeName, MailboxName)
+      Dim UpdatesFile As System.IO.FileInfo = MailboxSearch.GetUpdatesFile(PostofficeName, MailboxName)
 
       If ItemsForIndexing Is Nothing Then
         ItemsForIndexing = New Dictionary(Of MailboxItemId, IndexUpdateOperation)
@@ -418,7 +419,7 @@ Public Class IndexUpdater
         If oFileLockAcquirerPrimitive.IsLocked Then
           If UpdatesFile.Exists Then
             Log.DebugFormat("Processing updates file for {0}.", MailboxId)
-            Using oStream As New IO.StreamReader(UpdatesFile.Open(IO.FileMode.Open))
+            Using oStream As New System.IO.StreamReader(UpdatesFile.Open(System.IO.FileMode.Open))
               ' Reading stops early on cancellation, or on a folder delete because a full
               ' reindex makes the remaining lines unnecessary.
               While Not CancellationPending AndAlso Not oStream.EndOfStream AndAlso Not NeedToCompectlyReIndex
@@ -508,7 +509,7 @@ Public Class IndexUpdater
       End Try
     End If
 
-    Field.SetValue(CellValue)
+    Field.SetStringValue(CellValue)
   End Sub
 
   ''' <summary>
@@ -546,29 +547,26 @@ Public Class IndexUpdater
 
     InitailiseIndex = False
 
-    'This is to set the hash algorithm to SHA1 for Lucene encryption
-    Lucene.Net.Support.Cryptography.FIPSCompliant = True
-
-    Dim MailboxDirectory As IO.DirectoryInfo = CylaTiaConfiguration.GetMailboxDirectory(Postoffice, Mailbox)
+    Dim MailboxDirectory As System.IO.DirectoryInfo = CylaTiaConfiguration.GetMailboxDirectory(Postoffice, Mailbox)
     If MailboxDirectory.Exists Then
       Try
-        Dim IndexLocation As IO.DirectoryInfo = MailboxSearch.GetSearchIndexLocation(Postoffice, Mailbox)
+        Dim IndexLocation As System.IO.DirectoryInfo = MailboxSearch.GetSearchIndexLocation(Postoffice, Mailbox)
         If Not IndexLocation.Exists Then
           IndexLocation.Create()
         End If
 
         Dim searchDirectory As FSDirectory = FSDirectory.Open(IndexLocation)
 
-        Dim IndexExists As Boolean = IndexReader.IndexExists(searchDirectory)
+        Dim IndexExists As Boolean = DirectoryReader.IndexExists(searchDirectory)
         If Not IndexExists Then
           Log.InfoFormat("Index for {0} does not exist.", MailboxId)
         End If
 
-        Using analyzer As StandardAnalyzer = New StandardAnalyzer(Lucene.Net.Util.Version.LUCENE_30)
+        Using analyzer As StandardAnalyzer = New StandardAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_48)
           ' The writer creates a new index only when none exists; otherwise it opens the
           ' existing one. A held index lock makes this throw, and the catch at the end handles
           ' it.
-          Using Indexer = New IndexWriter(searchDirectory, analyzer, Not IndexExists, Lucene.Net.Index.IndexWriter.MaxFieldLength.UNLIMITED)
+          Using Indexer = New IndexWriter(searchDirectory, New IndexWriterConfig(Lucene.Net.Util.LuceneVersion.LUCENE_48, analyzer) With {.OpenMode = If(IndexExists, OpenMode.APPEND, OpenMode.CREATE)})
             Dim ItemsForIndexing As Dictionary(Of MailboxItemId, IndexUpdateOperation) = Nothing
 
             Dim NeedToRecreateIndex As Boolean = MailboxSearch.ReindexRequired(Postoffice, Mailbox)
@@ -627,8 +625,8 @@ Public Class IndexUpdater
               Dim ToField As New Field("To", "", Field.Store.YES, Field.Index.ANALYZED)
               ' Received and Size are indexed numerically. Received holds the Unix timestamp set
               ' below, or 0 when no date is known.
-              Dim ReceivedField As New NumericField("Received", Field.Store.YES, True)
-              Dim SizeField As New NumericField("Size", Field.Store.YES, True)
+              Dim ReceivedField As New Int64Field("Received", 0, Field.Store.YES)
+              Dim SizeField As New Int64Field("Size", 0, Field.Store.YES)
               Dim AttachmentField As New Field("AttachmentNames", "", Field.Store.YES, Field.Index.ANALYZED)
 
               Dim Document = New Document()
@@ -656,8 +654,8 @@ Public Class IndexUpdater
                   Try
                     Log.DebugFormat("Performing index update operation for {0}: {1} {2}\{3}.", MailboxId, ItemOperation, ItemId.FolderPath, ItemId.ItemId)
 
-                    FolderPathField.SetValue(ItemId.FolderPath)
-                    ItemIdField.SetValue(ItemId.ItemId)
+                    FolderPathField.SetStringValue(ItemId.FolderPath)
+                    ItemIdField.SetStringValue(ItemId.ItemId)
 
                     Dim DeleteQuery As Query = New TermQuery(New Term("FolderPath", ItemId.FolderPath))
                     Dim DeleteItemIdQuery As Query = New TermQuery(New Term("ItemId", ItemId.ItemId))
@@ -733,7 +731,7 @@ Public Class IndexUpdater
                                   Log.DebugFormat("Exception getting {3} of {0}:{1}\{2}:" & vbCrLf & "{4}", MailboxId, ItemId.FolderPath, ItemId.ItemId, Size_PropertyName, ex.ToString)
                                 End Try
                               End If
-                              SizeField.SetLongValue(Size)
+                              SizeField.SetInt64Value(Size)
 
                               Dim ModifiedDateUnixTimestamp As Long = 0
                               If Not String.IsNullOrEmpty(ModifiedDate_PropertyName) Then
@@ -750,7 +748,7 @@ Public Class IndexUpdater
                                   Log.DebugFormat("Exception getting {3} of {0}:{1}\{2}:" & vbCrLf & "{4}", MailboxId, ItemId.FolderPath, ItemId.ItemId, ModifiedDate_PropertyName, ex.ToString)
                                 End Try
                               End If
-                              ReceivedField.SetLongValue(ModifiedDateUnixTimestamp)
+                              ReceivedField.SetInt64Value(ModifiedDateUnixTimestamp)
                             Else
                               SkipItem = True
                               Log.WarnFormat("Failed to select item {0}:{1}\{2}; ignoring item", MailboxId, ItemId.FolderPath, ItemId.ItemId)
@@ -767,10 +765,10 @@ Public Class IndexUpdater
                           oMailMessage.RelativeFolderPath = ItemId.FolderPath
                           oMailMessage.MarkAsRead = 0
                           If oMailMessage.GetMessage(True, True, False, True, True, True, True, "") Then
-                            BodyField.SetValue(oMailMessage.Body)
-                            SubjectField.SetValue(IIf(oMailMessage.Subject Is Nothing, "", oMailMessage.Subject))
-                            FromField.SetValue(IIf(oMailMessage.FromRecipients Is Nothing, "", oMailMessage.FromRecipients))
-                            ToField.SetValue(IIf(oMailMessage.ToRecipients Is Nothing, "", oMailMessage.ToRecipients))
+                            BodyField.SetStringValue(oMailMessage.Body)
+                            SubjectField.SetStringValue(IIf(oMailMessage.Subject Is Nothing, "", oMailMessage.Subject))
+                            FromField.SetStringValue(IIf(oMailMessage.FromRecipients Is Nothing, "", oMailMessage.FromRecipients))
+                            ToField.SetStringValue(IIf(oMailMessage.ToRecipients Is Nothing, "", oMailMessage.ToRecipients))
 
                             Dim ModifiedDateUnixTimestamp As Long = 0
                             If Not String.IsNullOrEmpty(oMailMessage.MessageDate) Then
@@ -779,9 +777,9 @@ Public Class IndexUpdater
                               Dim ReceivedDate As DateTime = modTime.UTDateToDate(modTime.ConvertMimeDateToUTDate(oMailMessage.MessageDate))
                               ModifiedDateUnixTimestamp = DateExtensions.GetUnixTimestamp(ReceivedDate)
                             End If
-                            ReceivedField.SetLongValue(ModifiedDateUnixTimestamp)
+                            ReceivedField.SetInt64Value(ModifiedDateUnixTimestamp)
 
-                            SizeField.SetLongValue(CLng(oMailMessage.Size))
+                            SizeField.SetInt64Value(CLng(oMailMessage.Size))
 
                             Dim AttachmentFileNames As New List(Of String)
                             If oMailMessage.Attachment Then
@@ -795,7 +793,7 @@ Public Class IndexUpdater
                             ' Attachment file names are joined with spaces into one analysed
                             ' field.
                             Dim AttachmentFileNamesString As String = String.Join(" ", AttachmentFileNames.ToArray)
-                            AttachmentField.SetValue(AttachmentFileNamesString)
+                            AttachmentField.SetStringValue(AttachmentFileNamesString)
                           Else
                             SkipItem = True
                             Log.WarnFormat("Failed to get message {0}:{1}\{2}; ignoring item", MailboxId, ItemId.FolderPath, ItemId.ItemId)
@@ -822,7 +820,7 @@ Public Class IndexUpdater
             ' Optimising is skipped on cancellation.
             If Optimise AndAlso Not CancellationPending Then
               Log.InfoFormat("Optimising index for {0}.", MailboxId)
-              Indexer.Optimize()
+              Indexer.ForceMerge(1)
             End If
 
             If CancellationPending Then
@@ -843,12 +841,12 @@ Public Class IndexUpdater
                 MailboxSearch.MarkMailboxForReindex(Postoffice, Mailbox)
               Else
                 Log.InfoFormat("Recording {0} unprocessed items for {1}.", UnprocessedItems, MailboxId)
-                Dim UpdatesFile As IO.FileInfo = MailboxSearch.GetUpdatesFile(Postoffice, Mailbox)
-                Dim LockFile As IO.FileInfo = MailboxSearch.GetLockFile(Postoffice, Mailbox)
+                Dim UpdatesFile As System.IO.FileInfo = MailboxSearch.GetUpdatesFile(Postoffice, Mailbox)
+                Dim LockFile As System.IO.FileInfo = MailboxSearch.GetLockFile(Postoffice, Mailbox)
 
                 Using oFileLockAcquirerPrimitive As New Threading.FileLockAcquirerPrimitive(LockFile, MailboxSearch.LockTimeout)
                   If oFileLockAcquirerPrimitive.IsLocked Then
-                    Using oStream As New IO.StreamWriter(UpdatesFile.Open(IO.FileMode.Append, IO.FileAccess.Write))
+                    Using oStream As New System.IO.StreamWriter(UpdatesFile.Open(System.IO.FileMode.Append, System.IO.FileAccess.Write))
                       ' The loop above stops without calling MoveNext once cancellation is seen,
                       ' so the enumerator still sits on the last item visited and this loop
                       ' writes only the entries that were never reached.
@@ -888,9 +886,6 @@ Public Class IndexUpdater
   End Sub
 
   Private Sub UpdateIndex()
-    'This is to set the hash algorithm to SHA1 for Lucene encryption
-    Lucene.Net.Support.Cryptography.FIPSCompliant = True
-
     Log.InfoFormat("Updating {0}.", MailboxId)
 
     Try

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Web.Script.Serialization
 Imports Lucene.Net.Documents
-Imports Lucene.Net.QueryParsers
+Imports Lucene.Net.QueryParsers.Classic
 Imports Lucene.Net.Search
 Imports Lucene.Net.Analysis.Standard
 Imports Lucene.Net.Index
@@ -142,9 +142,6 @@ Public Class MailboxSearch
 
         Dim Results As New List(Of MailboxItemId)
 
-        ' We call it each time, just to ensure that it is set correctly.
-        Lucene.Net.Support.Cryptography.FIPSCompliant = True
-
         ' Check mailbox exists
         Dim MailboxDir As DirectoryInfo = CylaTiaConfiguration.GetMailboxDirectory(PostofficeName, MailboxName)
         If MailboxDir.Exists Then
@@ -152,15 +149,16 @@ Public Class MailboxSearch
             ' Open the search index
             Dim SearchIndexDirectory As DirectoryInfo = GetSearchIndexLocation(PostofficeName, MailboxName)
             Dim SearchIndex As FSDirectory = FSDirectory.Open(SearchIndexDirectory)
-            If IndexReader.IndexExists(SearchIndex) Then
+            If DirectoryReader.IndexExists(SearchIndex) Then
 
                 ' Now Query the search index
-                Using analyzer As New StandardAnalyzer(Lucene.Net.Util.Version.LUCENE_30)
-                    Using searcher As New IndexSearcher(SearchIndex, True)
+                Using analyzer As New StandardAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_48)
+                    Using reader As DirectoryReader = DirectoryReader.Open(SearchIndex)
+                        Dim searcher As New IndexSearcher(reader)
 
                         Dim vFields As String() = Split(TabDelimitedSearchFields, vbTab)
 
-                        Dim parser As New MultiFieldQueryParser(Lucene.Net.Util.Version.LUCENE_30, vFields, analyzer)
+                        Dim parser As New MultiFieldQueryParser(Lucene.Net.Util.LuceneVersion.LUCENE_48, vFields, analyzer)
 
                         Try
 
@@ -168,7 +166,7 @@ Public Class MailboxSearch
                             query = parser.Parse(SearchText)
 
                             ' Filter by received
-                            Dim filterByReceived As NumericRangeQuery(Of Long) = NumericRangeQuery.NewLongRange("Received",
+                            Dim filterByReceived As NumericRangeQuery(Of Long) = NumericRangeQuery.NewInt64Range("Received",
                                                                                                                 SearchAfter.GetUnixTimestamp, SearchBefore.GetUnixTimestamp, True, True)
 
                             ' Add in filter
@@ -194,7 +192,7 @@ Public Class MailboxSearch
                             ' first. Any other value sorts by relevance.
                             Dim srf As SortField = SortField.FIELD_SCORE
                             If SearchOrder = "Date" Then
-                                srf = New SortField("Received", SortField.LONG, True)
+                                srf = New SortField("Received", SortFieldType.INT64, True)
                             End If
 
                             Dim sort As New Sort(srf)
@@ -281,16 +279,13 @@ Public Class MailboxSearch
     ''' on the next call if the index still exists.
     ''' </summary>
     Public Shared Function MailboxIsIndexedForSearching(ByVal PostofficeName As String, ByVal MailboxName As String) As Boolean
-        ' We call it each time, just to ensure that it is set correctly.
-        Lucene.Net.Support.Cryptography.FIPSCompliant = True
-
         Dim SearchIndexDirectory As DirectoryInfo = GetSearchIndexLocation(PostofficeName, MailboxName)
         Dim SearchIndex As FSDirectory = FSDirectory.Open(SearchIndexDirectory)
         Dim bIsIndexed As Boolean = False
         Try
 
             ' An index that throws here is logged and treated as not indexed.
-            bIsIndexed = IndexReader.IndexExists(SearchIndex)
+            bIsIndexed = DirectoryReader.IndexExists(SearchIndex)
         Catch ex As Exception
             Log.ErrorFormat("MailboxIsIndexedForSearching:: Index for {0}/{1} is corrupted. Exception: {2}",
                         PostofficeName, MailboxName, ex.Message)
