@@ -605,7 +605,7 @@ Public Class IndexUpdater
             End If
 
             Dim Iterations As Integer = 0
-            Dim Enumerator As Dictionary(Of MailboxItemId, IndexUpdateOperation).Enumerator
+            Dim Enumerator As Dictionary(Of MailboxItemId, IndexUpdateOperation).Enumerator = ItemsForIndexing.GetEnumerator()
 
             If Not CancellationPending Then
               Log.InfoFormat("Indexing {0} items for {1}.", ItemsForIndexing.Count, MailboxId)
