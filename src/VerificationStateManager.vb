@@ -4,6 +4,9 @@ Imports PriraTo.IO
 Public Class VerificationStateManager
 
     Private Shared _Instance As VerificationStateManager = Nothing
+    ' The service's workers and polling threads call in at once: this lock lets one at a time
+    ' load, read or record the state.
+    Private Shared ReadOnly StateLock As New Object
     ''' <summary>
     ''' Loaded from VerificationState.xml on first access only. Later changes to the file on
     ''' disk are not read back.
@@ -11,10 +14,12 @@ Public Class VerificationStateManager
     Public Shared ReadOnly Property Instance As VerificationStateManager
         Get
             ' Singleton
-            If _Instance Is Nothing Then
-                _Instance = Load()
-            End If
-            Return _Instance
+            SyncLock StateLock
+                If _Instance Is Nothing Then
+                    _Instance = Load()
+                End If
+                Return _Instance
+            End SyncLock
         End Get
     End Property
 
@@ -26,10 +31,12 @@ Public Class VerificationStateManager
     Public Function VerificationDue(ByVal MailboxId As Core.UserAccountIdentifier) As Boolean
         Dim bResult As Boolean = True
         Dim vs As VerificationState = Nothing
-        If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
-            Dim p As TimeSpan = DateTime.Now - vs.LastVerificationTime
-            bResult = p > VerificationFrequency
-        End If
+        SyncLock StateLock
+            If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
+                Dim p As TimeSpan = DateTime.Now - vs.LastVerificationTime
+                bResult = p > VerificationFrequency
+            End If
+        End SyncLock
         Return bResult
     End Function
 
@@ -39,10 +46,12 @@ Public Class VerificationStateManager
     Public Function UpdateDue(ByVal MailboxId As Core.UserAccountIdentifier) As Boolean
         Dim bResult As Boolean = True
         Dim vs As VerificationState = Nothing
-        If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
-            Dim p As TimeSpan = DateTime.Now - vs.LastUpdateTime
-            bResult = p > UpdateFrequency
-        End If
+        SyncLock StateLock
+            If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
+                Dim p As TimeSpan = DateTime.Now - vs.LastUpdateTime
+                bResult = p > UpdateFrequency
+            End If
+        End SyncLock
         Return bResult
     End Function
 
@@ -52,13 +61,15 @@ Public Class VerificationStateManager
     ''' </summary>
     Public Sub RecordUpdate(ByVal MailboxId As Core.UserAccountIdentifier, ByVal Verified As Boolean)
         Dim vs As VerificationState = Nothing
-        If Not Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
-            vs = New VerificationState(MailboxId)
-            Mailboxes.Add(MailboxId.ToString, vs)
-        End If
-        vs.LastUpdateTime = DateTime.Now
-        If Verified Then vs.LastVerificationTime = DateTime.Now
-        Save()
+        SyncLock StateLock
+            If Not Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
+                vs = New VerificationState(MailboxId)
+                Mailboxes.Add(MailboxId.ToString, vs)
+            End If
+            vs.LastUpdateTime = DateTime.Now
+            If Verified Then vs.LastVerificationTime = DateTime.Now
+            Save()
+        End SyncLock
     End Sub
 
     Private Shared Function Load() As VerificationStateManager

@@ -24,6 +24,22 @@ Public Class VerificationStateTests
     Assert.Contains(String.Format("Mailbox=""{0}""", Mailbox.Username), File.ReadAllText(StateFile))
   End Sub
 
+  <Fact>
+  Public Sub UpdatesRecordedFromSeveralThreadsAtOnceAreAllKept()
+    Dim Mailboxes As UserAccountIdentifier()() = Enumerable.Range(0, 8).Select(
+      Function(T) Enumerable.Range(0, 50).Select(
+        Function(N) New UserAccountIdentifier(Guid.NewGuid().ToString("N"), TestMail.Postoffice)).ToArray()).ToArray()
+    Dim Workers As Threading.Tasks.Task() = Mailboxes.Select(
+      Function(Batch) Threading.Tasks.Task.Run(
+        Sub()
+          For Each Mailbox As UserAccountIdentifier In Batch
+            VerificationStateManager.Instance.RecordUpdate(Mailbox, False)
+          Next
+        End Sub)).ToArray()
+    Threading.Tasks.Task.WaitAll(Workers)
+    Assert.DoesNotContain(Mailboxes.SelectMany(Function(Batch) Batch), Function(Mailbox) VerificationStateManager.Instance.UpdateDue(Mailbox))
+  End Sub
+
   Public Sub Dispose() Implements IDisposable.Dispose
     TestMail.ClearSettings()
   End Sub
