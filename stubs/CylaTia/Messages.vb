@@ -12,7 +12,8 @@ Namespace CylaTia.Messages
     Public Property RelativeFolderPath As String
 
     ''' <summary>
-    ''' A row per file of the folder; the stand-in neither filters nor sorts.
+    ''' A row per file of the folder; the stand-in neither filters nor sorts. RECEIVED is empty
+    ''' when the Date header is missing or not a date.
     ''' </summary>
     Public Function ListMessages(Filter As String, SortOrder As String) As DataView
       Dim Table As New DataTable("Messages")
@@ -24,8 +25,9 @@ Namespace CylaTia.Messages
         For Each MessageFile As FileInfo In Folder.GetFiles()
           Dim Message As MimeMessage = MimeMessage.Load(MessageFile.FullName)
           Dim DateHeader As String = Message.Headers(HeaderId.Date)
+          Dim Received As DateTimeOffset
           Table.Rows.Add(MessageFile.Name,
-                         If(String.IsNullOrEmpty(DateHeader), String.Empty, modTime.ConvertMimeDateToUTDate(DateHeader)),
+                         If(String.IsNullOrEmpty(DateHeader) OrElse Not Utils.DateUtils.TryParse(DateHeader, Received), String.Empty, modTime.ConvertMimeDateToUTDate(DateHeader)),
                          Message.Subject, Message.To.ToString(), Message.From.ToString(),
                          If(Message.Attachments.Any(), "1", "0"))
         Next
