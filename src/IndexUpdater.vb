@@ -772,10 +772,14 @@ Public Class IndexUpdater
 
                             Dim ModifiedDateUnixTimestamp As Long = 0
                             If Not String.IsNullOrEmpty(oMailMessage.MessageDate) Then
-                              ' A date that fails to convert throws here. The item is then
-                              ' dropped for this run after its old document was already deleted.
-                              Dim ReceivedDate As DateTime = modTime.UTDateToDate(modTime.ConvertMimeDateToUTDate(oMailMessage.MessageDate))
-                              ModifiedDateUnixTimestamp = DateExtensions.GetUnixTimestamp(ReceivedDate)
+                              ' A date that fails to convert leaves Received at 0, and the
+                              ' message is still indexed.
+                              Try
+                                Dim ReceivedDate As DateTime = modTime.UTDateToDate(modTime.ConvertMimeDateToUTDate(oMailMessage.MessageDate))
+                                ModifiedDateUnixTimestamp = DateExtensions.GetUnixTimestamp(ReceivedDate)
+                              Catch ex As Exception
+                                Log.WarnFormat("Unable to get the date of {0}:{1}\{2}: {3}", MailboxId, ItemId.FolderPath, ItemId.ItemId, ex.Message)
+                              End Try
                             End If
                             ReceivedField.SetInt64Value(ModifiedDateUnixTimestamp)
 

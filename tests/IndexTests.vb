@@ -38,6 +38,15 @@ Public Class IndexTests
     Assert.Equal({"1.MAI", "2.MAI"}, TestMail.Found("folderdelete", "common"))
   End Sub
 
+  <Fact>
+  Public Sub MessageWithUnreadableDateIsStillIndexed()
+    TestMail.NewMailbox("baddate", 1)
+    File.WriteAllText(Path.Combine(CylaTia.CylaTiaConfiguration.GetMailboxDirectory(TestMail.Postoffice, "baddate").FullName, "Inbox", "2.MAI"),
+                      "Subject: Undated" & vbCrLf & "Date: sometime last week" & vbCrLf & vbCrLf & "common word2" & vbCrLf)
+    Update("baddate")
+    Assert.Equal({"1.MAI", "2.MAI"}, TestMail.Found("baddate", "common"))
+  End Sub
+
   <Theory>
   <InlineData(5, 10)>
   <InlineData(6, 4)>
