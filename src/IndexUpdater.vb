@@ -339,17 +339,19 @@ Public Class IndexUpdater
           End Using
 
           Log.DebugFormat("Verifying folder {0}:{1} - {2} mailbox items, {3} index items.", MailboxId, RelativeFolderPath, NumItems, DocumentIndexCount)
-          ' The folder's documents are deleted only together with rescheduling its items, so a
-          ' cancellation seen here does not empty the folder.
+          ' The folder's documents are deleted only once all its items are rescheduled, so a
+          ' cancellation seen here or while they are gathered does not empty the folder.
           If Not CancellationPending Then
             ' Only a gap larger than the trigger rebuilds the folder. Example: 120 mailbox items
             ' and 112 index documents differ by 8, above the default of 5. Every document with
             ' that FolderPath is then deleted and the folder's items are rescheduled. A gap of
             ' exactly 5 is left alone.
             If Math.Abs(NumItems - DocumentIndexCount) > VerificationSizeDifferentialTrigger Then
-              Indexer.DeleteDocuments(query)
-
               GetFolderItemsForIndexing(PostofficeName, MailboxName, FolderRow, oFolders, ItemsForIndexing)
+
+              If Not CancellationPending Then
+                Indexer.DeleteDocuments(query)
+              End If
             End If
           End If
         Else

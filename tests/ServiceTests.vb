@@ -77,6 +77,29 @@ Public Class ServiceTests
   End Sub
 
   <Fact>
+  Public Sub StopDuringVerificationKeepsIndexedItems()
+    TestMail.NewMailbox("cancelverify", 10)
+    MailboxSearch.UpdateSearchIndex(TestMail.Postoffice, "cancelverify", IndexingOptions.None)
+    For N As Integer = 11 To 20
+      TestMail.WriteMessage("cancelverify", N)
+    Next
+    TestMail.SetSetting("Verification Frequency", 0)
+    TestMail.SetSetting("Throttle Delay", 200)
+    MailboxSearch.RequestIndexingServiceUpdate(TestMail.Postoffice, "cancelverify", False)
+    Manager.StartProcessing()
+    TestMail.WaitUntil(Function() Not File.Exists(RequestFile(TestMail.Postoffice, "cancelverify", False)))
+    Threading.Thread.Sleep(1000)
+    Manager.StopProcessing()
+
+    ' The verification was gathering the folder's 20 items: the 10 indexed ones stay and the
+    ' items gathered so far are saved.
+    Assert.Equal(10, TestMail.Found("cancelverify", "common").Length)
+    Dim Records As String() = File.ReadAllLines(MailboxSearch.GetUpdatesFile(TestMail.Postoffice, "cancelverify").FullName)
+    Assert.InRange(Records.Length, 1, 19)
+    Assert.All(Records, Sub(Line) Assert.Matches("^Add\t\\Inbox\t\d+\.MAI$", Line))
+  End Sub
+
+  <Fact>
   Public Sub ServiceWritesItsLogUnderLoggingDirectory()
     Dim LogDirectory As New DirectoryInfo(Path.Combine(CylaTiaConfiguration.LoggingDirectory.FullName, "MailboxSearchIndexing"))
     If LogDirectory.Exists Then LogDirectory.Delete(True)
