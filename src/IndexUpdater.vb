@@ -877,6 +877,7 @@ Public Class IndexUpdater
             End If
           End Using
         End Using
+        searchDirectory.Dispose()
       Catch ex As Exception
         ' Lucene reports a held write lock with this message, which is replaced by a clearer
         ' one.

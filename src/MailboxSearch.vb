@@ -234,12 +234,14 @@ Public Class MailboxSearch
 
                     End Using
                 End Using
+                SearchIndex.Dispose()
 
                 ' Also returned after a swallowed failure, so a bad query string gives an
                 ' empty list instead of an exception.
                 Return Results
 
             Else
+                SearchIndex.Dispose()
                 Throw New Exception("Search index does not exist for this mailbox")
             End If
         Else
@@ -290,6 +292,7 @@ Public Class MailboxSearch
             Log.ErrorFormat("MailboxIsIndexedForSearching:: Index for {0}/{1} is corrupted. Exception: {2}",
                         PostofficeName, MailboxName, ex.Message)
         End Try
+        SearchIndex.Dispose()
         If bIsIndexed Then
             ' Check there is no need to reindex this mailbox due to known corruption
             If ReindexRequired(PostofficeName, MailboxName) Then
