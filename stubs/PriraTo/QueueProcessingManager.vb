@@ -7,6 +7,7 @@ Namespace PriraTo.Threading
 
     Private Shared ReadOnly PollInterval As TimeSpan = TimeSpan.FromSeconds(2)
 
+    Private Shared ReadOnly ChoosingLock As New Object
     Private ReadOnly RunningWorkers As New List(Of QueueProcessingWorker)
     Private ReadOnly StopRequested As New ManualResetEvent(False)
     Private PollingThread As Thread
@@ -33,12 +34,16 @@ Namespace PriraTo.Threading
           FreeSlots = ConcurrencyLimit - RunningWorkers.Count
         End SyncLock
         For Slot As Integer = 1 To FreeSlots
-          ' Asked under no lock, since an operation may ask other managers what they run.
-          Dim Operation As QueueProcessingWorker = GetNextOperation()
-          If Operation Is Nothing Then Exit For
-          SyncLock RunningWorkers
-            RunningWorkers.Add(Operation)
-            Operation.Start()
+          ' Chosen and started under one lock shared by all managers, so another manager asking
+          ' what runs never falls between the two. GetNextOperation may ask other managers what
+          ' they run, so it is asked outside this manager's own lock.
+          SyncLock ChoosingLock
+            Dim Operation As QueueProcessingWorker = GetNextOperation()
+            If Operation Is Nothing Then Exit For
+            SyncLock RunningWorkers
+              RunningWorkers.Add(Operation)
+              Operation.Start()
+            End SyncLock
           End SyncLock
         Next
       Loop Until StopRequested.WaitOne(PollInterval)
