@@ -281,7 +281,7 @@ Public Class IndexUpdater
     Implements ICollector
 
     Private _DocumentIndexes As List(Of Integer) = New List(Of Integer)
-    Public ReadOnly Property Documentindexes() As List(Of Integer)
+    Public ReadOnly Property DocumentIndexes() As List(Of Integer)
       Get
         Return _DocumentIndexes
       End Get
@@ -335,7 +335,7 @@ Public Class IndexUpdater
             Dim searcher As New IndexSearcher(reader)
             Dim oCollector As New DocumentIndexCollector
             searcher.Search(query, oCollector)
-            DocumentIndexCount = oCollector.Documentindexes.Count
+            DocumentIndexCount = oCollector.DocumentIndexes.Count
           End Using
 
           Log.DebugFormat("Verifying folder {0}:{1} - {2} mailbox items, {3} index items.", MailboxId, RelativeFolderPath, NumItems, DocumentIndexCount)
@@ -415,7 +415,7 @@ Public Class IndexUpdater
         ItemsForIndexing = New Dictionary(Of MailboxItemId, IndexUpdateOperation)
       End If
 
-      Dim NeedToCompectlyReIndex As Boolean = False
+      Dim NeedToCompletelyReIndex As Boolean = False
 
       Using oFileLockAcquirerPrimitive As New Threading.FileLockAcquirerPrimitive(LockFile, MailboxSearch.LockTimeout)
         If oFileLockAcquirerPrimitive.IsLocked Then
@@ -424,7 +424,7 @@ Public Class IndexUpdater
             Using oStream As New System.IO.StreamReader(UpdatesFile.Open(System.IO.FileMode.Open))
               ' Reading stops early on cancellation, or on a folder delete because a full
               ' reindex makes the remaining lines unnecessary.
-              While Not CancellationPending AndAlso Not oStream.EndOfStream AndAlso Not NeedToCompectlyReIndex
+              While Not CancellationPending AndAlso Not oStream.EndOfStream AndAlso Not NeedToCompletelyReIndex
                 Dim Line As String = oStream.ReadLine()
                 Try
                   Log.DebugFormat("Parsing update request: [{0}].", Line)
@@ -454,7 +454,7 @@ Public Class IndexUpdater
                         Continue While
                       Else
                         'The only thing we can do with folders is delete them, and that requires that we recompletely reindex (for now)
-                        NeedToCompectlyReIndex = True
+                        NeedToCompletelyReIndex = True
                       End If
                     Else
                       Throw New Exception(String.Format("Invalid item type: {0}", ItemType))
@@ -487,7 +487,7 @@ Public Class IndexUpdater
 
       ' Nothing tells the caller, through the ByRef argument, that a full reindex is needed; any
       ' items gathered so far are discarded.
-      If NeedToCompectlyReIndex Then
+      If NeedToCompletelyReIndex Then
         ItemsForIndexing = Nothing
       End If
     Catch ex As Exception
@@ -520,7 +520,7 @@ Public Class IndexUpdater
   ''' marks the mailbox for reindex.
   ''' </summary>
   Public Sub UpdateSearchIndex(Options As IndexingOptions)
-    Dim InitailiseIndex As Boolean
+    Dim InitialiseIndex As Boolean
     Dim Postoffice As String = MailboxId.PostofficeName
     Dim Mailbox As String = MailboxId.Username
     Dim OptionsDescription As String = String.Empty
@@ -547,7 +547,7 @@ Public Class IndexUpdater
 
     Log.InfoFormat("Updating search index for {0}{1}.", MailboxId, OptionsDescription)
 
-    InitailiseIndex = False
+    InitialiseIndex = False
 
     Dim MailboxDirectory As System.IO.DirectoryInfo = CylaTiaConfiguration.GetMailboxDirectory(Postoffice, Mailbox)
     If MailboxDirectory.Exists Then
@@ -579,7 +579,7 @@ Public Class IndexUpdater
             ' Records that the index is being rebuilt from empty, which decides how a
             ' cancellation is saved.
             If ReCreate OrElse NeedToRecreateIndex OrElse Not IndexExists Then
-              InitailiseIndex = True
+              InitialiseIndex = True
             End If
 
             If ReCreate OrElse NeedToRecreateIndex OrElse Not IndexExists Then
@@ -838,7 +838,7 @@ Public Class IndexUpdater
               Dim UnprocessedItems As Integer = ItemsForIndexing.Count - Iterations
               ' The index was emptied by DeleteAll and nothing has been added back, so saved
               ' records alone could not restore it; a full reindex is requested instead.
-              Dim ReindexInitialisationCancelled = InitailiseIndex AndAlso Iterations = 0
+              Dim ReindexInitialisationCancelled = InitialiseIndex AndAlso Iterations = 0
               If ReindexInitialisationCancelled Then
                 Log.InfoFormat("Index initialisation cancelled for {0}; search index will be initialised next time.", MailboxId)
                 MailboxSearch.MarkMailboxForReindex(Postoffice, Mailbox)

@@ -75,8 +75,8 @@ Public Class MailboxSearch
                                         ByVal MailboxName As String,
                                         ByVal Options As IndexingOptions)
 
-        Dim oupdater As New IndexUpdater(New Core.UserAccountIdentifier(MailboxName, PostofficeName))
-        oupdater.UpdateSearchIndex(Options)
+        Dim oUpdater As New IndexUpdater(New Core.UserAccountIdentifier(MailboxName, PostofficeName))
+        oUpdater.UpdateSearchIndex(Options)
     End Sub
 
     ''' <summary>
