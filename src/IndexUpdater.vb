@@ -108,12 +108,12 @@ Public Class IndexUpdater
                 Try
                   Log.DebugFormat("Scheduling message {0}:{1}\{2} for indexing.", MailboxId, RelativeFolderPath, MessageId)
                   ' An empty RECEIVED value leaves DateTime.MinValue.
-                  Dim iSent As DateTime = DateTime.MinValue
-                  Dim sSent As String = CStr(GetRowValue(MessageRow, "RECEIVED", String.Empty))
-                  If Not String.IsNullOrEmpty(sSent) Then
-                    iSent = modTime.UTDateToDate(sSent)
+                  Dim ReceivedDate As DateTime = DateTime.MinValue
+                  Dim sReceived As String = CStr(GetRowValue(MessageRow, "RECEIVED", String.Empty))
+                  If Not String.IsNullOrEmpty(sReceived) Then
+                    ReceivedDate = modTime.UTDateToDate(sReceived)
                   End If
-                  Dim MailboxItemId As New MailboxItemId(RelativeFolderPath, MessageId, iSent, CStr(GetRowValue(MessageRow, "Subject", String.Empty)), CStr(GetRowValue(MessageRow, "To", String.Empty)), CStr(GetRowValue(MessageRow, "From", String.Empty)), GetRowValue(MessageRow, "Attachments", String.Empty) = "1", 0)
+                  Dim MailboxItemId As New MailboxItemId(RelativeFolderPath, MessageId, ReceivedDate, CStr(GetRowValue(MessageRow, "Subject", String.Empty)), CStr(GetRowValue(MessageRow, "To", String.Empty)), CStr(GetRowValue(MessageRow, "From", String.Empty)), GetRowValue(MessageRow, "Attachments", String.Empty) = "1", 0)
 
                   ' Dictionary.Add throws on a key already present; the catch logs it and keeps
                   ' the first entry.
@@ -376,7 +376,7 @@ Public Class IndexUpdater
   ''' item already pending is ignored. Otherwise the operation is added.
   ''' </summary>
   Private Sub ScheduleIndexUpdateOperation(ItemsForIndexing As Dictionary(Of MailboxItemId, IndexUpdateOperation), Operation As IndexUpdateOperation, ItemId As MailboxItemId)
-    Dim AddToSortedDictionary As Boolean = True
+    Dim AddToDictionary As Boolean = True
 
     If ItemsForIndexing.ContainsKey(ItemId) Then
       Dim ExistingIndexUpdateOperation As IndexUpdateOperation = ItemsForIndexing(ItemId)
@@ -385,18 +385,18 @@ Public Class IndexUpdater
       If Operation = IndexUpdateOperation.Delete Then
         ItemsForIndexing.Remove(ItemId)
         If ExistingIndexUpdateOperation = IndexUpdateOperation.Add Then
-          AddToSortedDictionary = False
+          AddToDictionary = False
           Log.Debug("Removing existing add operation, because the item was also deleted.")
         Else
           Log.Debug("Replacing existing operation with this delete operation.")
         End If
       Else
-        AddToSortedDictionary = False
+        AddToDictionary = False
         Log.Debug("Ignoring this duplicate operation, because the item is already scheduled for indexing.")
       End If
     End If
 
-    If AddToSortedDictionary Then
+    If AddToDictionary Then
       ItemsForIndexing.Add(ItemId, Operation)
     End If
   End Sub
