@@ -62,7 +62,7 @@ Public Class MailboxSearch
         Get
             Return TimeSpan.FromSeconds(CType(CylaTiaRegistry.GetValue("Services\Indexing",
                                                                           "Lock Timeout",
-                                                                          CType(TimeSpan.FromMinutes(1).TotalSeconds, Object)),
+                                                                          TimeSpan.FromMinutes(1).TotalSeconds),
                                                                           Double))
         End Get
     End Property

@@ -120,7 +120,7 @@ Public Class VerificationStateManager
         Get
             Return TimeSpan.FromSeconds(CType(CylaTiaRegistry.GetValue("Services\Indexing",
                                                                             "Verification Frequency",
-                                                                            CType(TimeSpan.FromDays(10).TotalSeconds, Object)),
+                                                                            TimeSpan.FromDays(10).TotalSeconds),
                                                                       Double))
         End Get
     End Property
@@ -129,7 +129,7 @@ Public Class VerificationStateManager
         Get
             Return TimeSpan.FromSeconds(CType(CylaTiaRegistry.GetValue("Services\Indexing",
                                                                             "Update Frequency",
-                                                                            CType(TimeSpan.FromMinutes(5).TotalSeconds, Object)),
+                                                                            TimeSpan.FromMinutes(5).TotalSeconds),
                                                                       Double))
         End Get
     End Property
