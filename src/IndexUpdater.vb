@@ -642,7 +642,6 @@ Public Class IndexUpdater
               Document.Add(SizeField)
               Document.Add(AttachmentField)
 
-              Enumerator = ItemsForIndexing.GetEnumerator()
               ' CancellationPending is tested before MoveNext on purpose. The short-circuit
               ' leaves the enumerator on the last processed entry, so the cancellation path can
               ' resume from there.
@@ -738,8 +737,7 @@ Public Class IndexUpdater
                               Dim ModifiedDateUnixTimestamp As Long = 0
                               If Not String.IsNullOrEmpty(ModifiedDate_PropertyName) Then
                                 Try
-                                  Dim ModifiedDateObject As Object = oStoreItem.GetProperty(ItemId.ItemId, ModifiedDate_PropertyName)
-                                  Dim ModifiedDateTime As DateTime = CDate(ModifiedDateObject)
+                                  Dim ModifiedDateTime As DateTime = CDate(oStoreItem.GetProperty(ItemId.ItemId, ModifiedDate_PropertyName))
                                   ' The value is relabelled as UTC without shifting it, so a
                                   ' stored 10:00 becomes 10:00 UTC before the timestamp is
                                   ' taken.
@@ -798,8 +796,7 @@ Public Class IndexUpdater
                             End If
                             ' Attachment file names are joined with spaces into one analysed
                             ' field.
-                            Dim AttachmentFileNamesString As String = String.Join(" ", AttachmentFileNames.ToArray)
-                            AttachmentField.SetStringValue(AttachmentFileNamesString)
+                            AttachmentField.SetStringValue(String.Join(" ", AttachmentFileNames))
                           Else
                             SkipItem = True
                             Log.WarnFormat("Failed to get message {0}:{1}\{2}; ignoring item", MailboxId, ItemId.FolderPath, ItemId.ItemId)

@@ -203,8 +203,7 @@ Public Class MailboxSearch
                             Dim hits As ScoreDoc() = searcher.Search(tQuery, filter, MatchLimit, sort).ScoreDocs
 
                             For Each hit As ScoreDoc In hits
-                                Dim docid As Integer = hit.Doc
-                                Dim doc As Lucene.Net.Documents.Document = searcher.Doc(docid)
+                                Dim doc As Lucene.Net.Documents.Document = searcher.Doc(hit.Doc)
                                 ' Every document must store Received as a Unix timestamp. A
                                 ' missing or non-numeric value throws and stops the loop.
                                 Dim ReceivedTimeStamp As Long = Long.Parse(doc.Get("Received"))
@@ -351,9 +350,7 @@ Public Class MailboxSearch
     End Property
 
     Public Shared Function GetIndexingRequestFile(ByVal PostofficeName As String, ByVal MailboxName As String, ByVal Initialisation As Boolean) As FileInfo
-        Dim fiResult As FileInfo
-        fiResult = GetIndexingRequestsDirectory(Initialisation).GetFile(String.Format("{0}@{1}.upd", MailboxName, PostofficeName))
-        Return fiResult
+        Return GetIndexingRequestsDirectory(Initialisation).GetFile(String.Format("{0}@{1}.upd", MailboxName, PostofficeName))
     End Function
 
     Private Shared ReadOnly Property Log As log4net.ILog

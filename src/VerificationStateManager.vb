@@ -33,8 +33,7 @@ Public Class VerificationStateManager
         Dim vs As VerificationState = Nothing
         SyncLock StateLock
             If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
-                Dim p As TimeSpan = DateTime.Now - vs.LastVerificationTime
-                bResult = p > VerificationFrequency
+                bResult = DateTime.Now - vs.LastVerificationTime > VerificationFrequency
             End If
         End SyncLock
         Return bResult
@@ -48,8 +47,7 @@ Public Class VerificationStateManager
         Dim vs As VerificationState = Nothing
         SyncLock StateLock
             If Mailboxes.TryGetValue(MailboxId.ToString, vs) Then
-                Dim p As TimeSpan = DateTime.Now - vs.LastUpdateTime
-                bResult = p > UpdateFrequency
+                bResult = DateTime.Now - vs.LastUpdateTime > UpdateFrequency
             End If
         End SyncLock
         Return bResult
