@@ -539,9 +539,7 @@ Public Class IndexUpdater
       End If
       OptionsDescription &= "Optimise"
     End If
-    If String.IsNullOrEmpty(OptionsDescription) Then
-      OptionsDescription = String.Empty
-    Else
+    If Not String.IsNullOrEmpty(OptionsDescription) Then
       OptionsDescription = String.Format(" ({0})", OptionsDescription)
     End If
 

@@ -12,7 +12,6 @@ Imports CylaTia
 ''' garbage-collection timer between them.
 ''' </summary>
 Public Class IndexingManager
-    Inherits Object
 
     Private InitialisationProcessor As IndexingRequestsProcessor
     Private UpdateProcessor As IndexingRequestsProcessor
@@ -70,7 +69,6 @@ Public Class IndexingManager
     End Sub
 
     Public Sub New()
-        MyBase.New()
         Me.InitialisationProcessor = New IndexingRequestsProcessor(Me, True)
         Me.UpdateProcessor = New IndexingRequestsProcessor(Me, False)
     End Sub

@@ -162,8 +162,7 @@ Public Class MailboxSearch
 
                         Try
 
-                            Dim query As Query
-                            query = parser.Parse(SearchText)
+                            Dim query As Query = parser.Parse(SearchText)
 
                             ' Filter by received
                             Dim filterByReceived As NumericRangeQuery(Of Long) = NumericRangeQuery.NewInt64Range("Received",
@@ -257,15 +256,12 @@ Public Class MailboxSearch
                                        Optional ByVal sFolderRestriction As String = "") As String
         Dim sResult As String = "{}"
         Try
-            Dim oResults As List(Of MailboxItemId) = Nothing
-            Dim Serializer As JavaScriptSerializer
-
-            Serializer = New JavaScriptSerializer
+            Dim Serializer As New JavaScriptSerializer
             ' Seven arguments resolve to the overload without dates, so no date range limits
             ' these results.
-            oResults = SearchMailbox(Postoffice, Mailbox,
-                                     SearchFieldsTabDelimited, Query,
-                                     MaxRecords, SearchOrder, sFolderRestriction)
+            Dim oResults As List(Of MailboxItemId) = SearchMailbox(Postoffice, Mailbox,
+                                                                   SearchFieldsTabDelimited, Query,
+                                                                   MaxRecords, SearchOrder, sFolderRestriction)
             ' On success this is a JSON array of items. On any failure the caller gets the
             ' literal "{}".
             sResult = Serializer.Serialize(oResults)
