@@ -7,7 +7,7 @@ Imports Xunit
 ''' </summary>
 Public Class IndexTests
 
-  Private Shared Sub Update(Mailbox As String, Optional Options As IndexingOptions = Nothing)
+  Private Shared Sub Update(Mailbox As String, Optional Options As IndexingOptions = IndexingOptions.None)
     MailboxSearch.UpdateSearchIndex(TestMail.Postoffice, Mailbox, Options)
   End Sub
 
